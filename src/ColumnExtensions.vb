@@ -18,6 +18,7 @@ Friend Module ColumnExtensions
     ''' <summary>Erweiterungsmethoden von Entity.DBShema.Column für Scripte im Format SQL Server.</summary>
     ''' <param name="column">Spalte.</param>
     ''' <returns>Script</returns>
+    <Runtime.CompilerServices.Extension()>
     Public Function SqlScriptCol(column As Column, dbAppType As DBAppType) As String
 
         If column Is Nothing Then Throw New ArgumentNullException(NameOf(column))
@@ -111,6 +112,7 @@ Friend Module ColumnExtensions
     ''' <param name="column">Spalte.</param>
     ''' <returns>Script</returns>
     ''' <remarks>Gilt für DbAppType.MSSql und DbAppType.Oracle.</remarks>
+    <Runtime.CompilerServices.Extension()>
     Public Function SqlDropConstraint(column As Column, dbAppType As DBAppType) As String
 
         If column Is Nothing Then Throw New ArgumentNullException(NameOf(column))
@@ -153,6 +155,7 @@ Friend Module ColumnExtensions
     ''' <param name="constraint">Constraint.</param>
     ''' <returns>Script</returns>
     ''' <remarks>Gilt für DbAppType.MSSql und DbAppType.Oracle.</remarks>
+    <Runtime.CompilerServices.Extension()>
     Public Function SqlDropConstraint(constraint As Constraint, dbAppType As DBAppType) As String
 
         If constraint Is Nothing Then Throw New ArgumentNullException(NameOf(constraint))
@@ -187,6 +190,7 @@ Friend Module ColumnExtensions
     ''' <param name="dbAppType">DB-Applikationstyp.</param>
     ''' <returns>sp_addextendedproperty oder NULL</returns>
     ''' <remarks>DBInfoConstants.SchemaDerError ergibt ggf. eine Fehlermeldung.</remarks>
+    <Runtime.CompilerServices.Extension()>
     Public Function SqlAddMsDescription(column As Column, dbAppType As DBAppType) As String
 
         If column Is Nothing Then Throw New ArgumentNullException(NameOf(column))
@@ -204,6 +208,7 @@ Friend Module ColumnExtensions
     ''' <param name="dbAppType">DB-Applikationstyp.</param>
     ''' <returns>COMMENT ON COLUMN oder NULL</returns>
     ''' <remarks>DBInfoConstants.SchemaDerError ergibt ggf. eine Fehlermeldung.</remarks>
+    <Runtime.CompilerServices.Extension()>
     Public Function SqlAddAnyDescription(column As Column, dbAppType As DBAppType) As String
 
         If column Is Nothing Then Throw New ArgumentNullException(NameOf(column))
@@ -306,6 +311,7 @@ Friend Module ColumnExtensions
     ''' <param name="dbAppType">DB-Applikaionstyp.</param>
     ''' <returns>Spaltenname oder TRY_CONVERT().</returns>
     <CLSCompliant(False)>
+    <Runtime.CompilerServices.Extension()>
     Friend Function AddConvertWhenNeeded(destColumn As Column, srcColumn As ShemaColumn, dbAppType As DBAppType) As String
 
         If destColumn Is Nothing Then Throw New ArgumentNullException(NameOf(destColumn))
@@ -334,6 +340,7 @@ Friend Module ColumnExtensions
     ''' <param name="dbAppType">DB-Applikaionstyp.</param>
     ''' <returns>Spaltenname oder TRY_CONVERT().</returns>
     <CLSCompliant(False)>
+    <Runtime.CompilerServices.Extension()>
     Friend Function AddConvertWhenNeeded(destColumn As Column, srcColumn As Column, dbAppType As DBAppType) As String
 
         If destColumn Is Nothing Then Throw New ArgumentNullException(NameOf(destColumn))
@@ -546,6 +553,7 @@ Friend Module ColumnExtensions
     ''' <param name="dbAppType">Die Applikation, für die das Script erzeugt werden soll.</param>
     ''' <returns>ISNULL oder der unveränderte check_expression.</returns>
     <CLSCompliant(False)>
+    <Runtime.CompilerServices.Extension()>
     Friend Function AddIsNullWhenNeeded(column As Column, check_expression As String, dbAppType As DBAppType) As String
 
         If column Is Nothing Then Throw New ArgumentNullException(NameOf(column))
@@ -637,6 +645,7 @@ Friend Module ColumnExtensions
     ''' Klassenmodul nicht mit AtProvider zusammenarbeitet und hier die Realisierung
     ''' von IF ... ELSIF nicht ohne Weiteres machbar ist.</remarks>
     <CLSCompliant(False)>
+    <Runtime.CompilerServices.Extension()>
     Friend Function CheckUniqueidentifier(column As Column, srcCol As ShemaColumn,
                                           dbAppType As DBAppType, defRetString As String) As String
 

@@ -29,7 +29,7 @@ Public Module DatabaseExtensions
         'Die Datenbank der relations muss nicht zwangswirig die Datanbank von
         'dbShema sein.
 
-        If dbInfo Is Nothing Then Return RelationExtensions.SqlDropRelations(relations, dbInfo.DBAppType)
+        If dbInfo Is Nothing Then Return RelationExtensions.SqlDropRelations(relations, DBAppType.SqlServer)
 
         ' Foreign keys are looked up through dbInfo for every table name in the relations'
         ' definition file.

@@ -318,6 +318,3 @@ Public Class ExecuteCommandEventArgs
 End Class
 #End Region
 
-#Region "Delegate"
-Public Delegate Sub ExecuteCommandEventHandler(sender As Object, e As ExecuteCommandEventArgs)
-#End Region

@@ -34,14 +34,26 @@ Public Module RelationExtensions
         Next
         Return sb.ToString
     End Function
+    <Runtime.CompilerServices.Extension()>
     Friend Function SqlDropRelation(relation As Relation, dbAppType As DBAppType) As String
         If relation Is Nothing Then Throw New ArgumentNullException("relation")
+        Return SqlDropRelation(relation.Name, TableExtensions.SqlAlterTable(relation.FkTable, dbAppType, False), dbAppType)
+    End Function
+    ''' <summary>
+    ''' The same drop for a foreign key that the live database reports.
+    ''' </summary>
+    <Runtime.CompilerServices.Extension()>
+    Friend Function SqlDropRelation(foreignKey As ForeignKey, dbAppType As DBAppType) As String
+        If foreignKey Is Nothing Then Throw New ArgumentNullException("foreignKey")
+        Return SqlDropRelation(foreignKey.Name, Utilities.SqlAlterTable(foreignKey, dbAppType), dbAppType)
+    End Function
+    Private Function SqlDropRelation(relationName As String, alterTable As String, dbAppType As DBAppType) As String
         Dim sb As New StringBuilder
         ' The DROP is wrapped in an IF on OBJECT_ID, so the script does not fail when the
         ' constraint is already gone.
-        sb.AppendLine(SqlIsExistsRelation(relation, dbAppType, False))
+        sb.AppendLine(SqlIsExistsRelation(relationName, dbAppType, False))
         sb.Append(vbTab)
-        sb.Append(SqlAlterTable(relation.FkTable, dbAppType, False))
+        sb.Append(alterTable)
         sb.Append(" DROP ")
         ' SqlCe uses DROP FOREIGN KEY, while SQL Server uses DROP CONSTRAINT.
         If dbAppType = DBAppType.SqlCe Then
@@ -49,16 +61,15 @@ Public Module RelationExtensions
         Else
             sb.Append("CONSTRAINT ")
         End If
-        sb.Append(DBInfoConstants.GetQuotedString(relation.Name))
+        sb.Append(DBInfoConstants.GetQuotedString(relationName))
         Return sb.ToString
     End Function
-    Private Function SqlIsExistsRelation(relation As Relation, dbAppType As DBAppType, isNotExists As Boolean) As String
-        If relation Is Nothing Then Throw New ArgumentNullException("relation")
+    Private Function SqlIsExistsRelation(relationName As String, dbAppType As DBAppType, isNotExists As Boolean) As String
         Dim sb As New StringBuilder()
         sb.Append("IF OBJECT_ID('")
         sb.Append(DBInfoConstants.DBSchema(dbAppType))
         sb.Append(".")
-        sb.Append(relation.Name)
+        sb.Append(relationName)
         ' Only SQL Server gets the 'F' object type argument; SqlCe gets the one-argument form.
         If dbAppType = DBAppType.SqlCe Then
             sb.Append("') ")
@@ -92,6 +103,7 @@ Public Module RelationExtensions
         Next
         Return sb.ToString
     End Function
+    <Runtime.CompilerServices.Extension()>
     Friend Function SqlCreateRelation(relation As Relation, dbAppType As DBAppType, Optional noCheck As Boolean = False) As String
         If relation Is Nothing Then Throw New ArgumentNullException("relation")
         Dim sb As New StringBuilder
@@ -109,7 +121,7 @@ Public Module RelationExtensions
         Dim sb As New StringBuilder
         Dim n As Integer
         Dim nCol As Integer = relation.RelationColumns.Count
-        sb.AppendLine(SqlAlterTable(relation.FkTable, dbAppType, False))
+        sb.AppendLine(TableExtensions.SqlAlterTable(relation.FkTable, dbAppType, False))
         sb.Append(vbTab)
         If dbAppType = DBAppType.SqlServer Then
             If SqlWithNoCheck(relation, noCheck) = True Then
@@ -176,7 +188,7 @@ Public Module RelationExtensions
         End If
         Dim sb As New StringBuilder
 
-        sb.Append(SqlAlterTable(relation.FkTable, dbAppType, False))
+        sb.Append(TableExtensions.SqlAlterTable(relation.FkTable, dbAppType, False))
         If SqlWithNoCheck(relation, noCheck) = True Then
             sb.Append(" NOCHECK CONSTRAINT ")
         Else

@@ -38,6 +38,7 @@ Public Module TableExtensions
         Return sb.ToString()
     End Function
 
+    <Runtime.CompilerServices.Extension()>
     Friend Function SqlDropTable(ByVal table As Table, ByVal dbAppType As DBAppType, Optional ByVal dropTemp As Boolean = False) As String
         If table Is Nothing Then
             Throw New ArgumentNullException(NameOf(table))
@@ -789,7 +790,7 @@ Public Module TableExtensions
         Dim sb As New StringBuilder()
 
         Select Case pkDiffInfo.DiffStatus
-            Case DiffStatus.Nothing
+            Case DiffStatus.None
             Case DiffStatus.Create
                 sb.Append(SqlCreatePrimaryKey(table, False, dbAppType))
             Case DiffStatus.Changed
@@ -812,7 +813,7 @@ Public Module TableExtensions
         End Select
 
         ' GO is written only when a primary key statement precedes this one.
-        If ukDiffInfo.DiffStatus <> DiffStatus.Nothing Then
+        If ukDiffInfo.DiffStatus <> DiffStatus.None Then
             If sb.Length > 0 Then
                 sb.AppendLine()
                 sb.AppendLine("GO")
