@@ -142,8 +142,8 @@ Public Class ExecuteSqlScript
             OnExecute(commandString, ExecuteStatus.Start, -1, Nothing)
             Dim tsb As DateTime = DateTime.Now
             Try
-                ' ExecuteNonQuery returns -1 for statements that change no rows, such as DDL,
-                ' so a batch can lower the running total.
+                ' ExecuteNonQuery returns -1 for statements that change no rows, such as DDL;
+                ' Run does not let that lower the running total.
                 recAffected = command.ExecuteNonQuery()
             Catch exc As DbException
                 Dim sqlCommand = commandString
@@ -192,7 +192,7 @@ Public Class ExecuteSqlScript
                 Rollback()
                 Return False
             End If
-            _TotalRecordsAffected += _records
+            _TotalRecordsAffected += Math.Max(_records, 0)
         Next
 
         If test Then
