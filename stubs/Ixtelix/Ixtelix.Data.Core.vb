@@ -15,7 +15,7 @@ Namespace Ixtelix.Data.Core
 
     Public Module ProviderNameExtensions
 
-        Public Function GetFactory(providerName As ProviderName) As System.Data.Common.DbProviderFactory
+        Friend Function GetFactory(providerName As ProviderName) As System.Data.Common.DbProviderFactory
             Select Case providerName
                 Case ProviderName.SqlClient
                     Return System.Data.SqlClient.SqlClientFactory.Instance

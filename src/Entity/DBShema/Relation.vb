@@ -53,7 +53,7 @@ Namespace Global.Entity.DBShema
     Public Class Relations
         Inherits System.Collections.ObjectModel.Collection(Of Relation)
 
-        Public Sub New(dbDefinitionFile As DBDefinitionFile)
+        Friend Sub New(dbDefinitionFile As DBDefinitionFile)
             Me.DBDefinitionFile = dbDefinitionFile
         End Sub
 
