@@ -9,7 +9,7 @@ Public Class ExecuteSqlScript
 
 #Region "Fields"
     Private _sqlScriptText As String
-    Private _commandStrings As ReadOnlyCollection(Of String)
+    Private _commandStrings As New ReadOnlyCollection(Of String)(New List(Of String))
 
     Private _errText As String
     Private _ExecException As Exception
@@ -188,6 +188,7 @@ Public Class ExecuteSqlScript
         Dim _records As Integer = 0
         Dim _time As New TimeSpan()
         For Each _command In _commandStrings
+            _records = 0
             If Not ExecuteCommand(_command, _records, _time) Then
                 Rollback()
                 Return False

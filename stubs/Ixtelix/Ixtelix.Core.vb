@@ -24,9 +24,12 @@ Namespace Ixtelix.Core
             Return opening & value & closing
         End Function
 
+        ''' <summary>
+        ''' True for DateTime only: the caller hands such a value to CDate.
+        ''' </summary>
         <Runtime.CompilerServices.Extension()>
         Public Function IsDateType(type As Type) As Boolean
-            Return type Is GetType(DateTime) OrElse type Is GetType(DateTimeOffset)
+            Return type Is GetType(DateTime)
         End Function
 
         ''' <summary>

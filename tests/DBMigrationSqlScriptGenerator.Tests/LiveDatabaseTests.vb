@@ -41,7 +41,7 @@ Public Class LiveDatabaseTests
         CreateTables()
         Dim folder As String = NewFolder()
         Dim goodPath As String = Path.Combine(folder, "good.sql")
-        File.WriteAllText(goodPath, Lines("CREATE TABLE ""ScriptRun""(""Id"" int)", "GO", "INSERT INTO ""ScriptRun"" VALUES(1)", "GO", "INSERT INTO ""ScriptRun"" VALUES(2)"))
+        File.WriteAllText(goodPath, Lines("CREATE TABLE ""ScriptRun""(""Id"" int)", "GO", "INSERT INTO ""ScriptRun"" VALUES(1)", "GO", "INSERT INTO ""ScriptRun"" VALUES(2)", "GO", ""))
         Dim badPath As String = Path.Combine(folder, "bad.sql")
         File.WriteAllText(badPath, Lines("CREATE TABLE ""ScriptRun""(""Id"" int)", "GO", "INSERT INTO ""ScriptRun"" VALUE(1)"))
         Dim tableCount As String = "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'ScriptRun'"
@@ -55,6 +55,11 @@ Public Class LiveDatabaseTests
             Assert.Equal(2L, Sql("SELECT COUNT(*) FROM dbo.""ScriptRun"""))
         End Using
         Sql("DROP TABLE dbo.""ScriptRun""")
+
+        Using script As New ExecuteSqlScript(NewDbInfo(), Path.Combine(folder, "missing.sql"))
+            Assert.True(script.Run())
+            Assert.Empty(script.CommandStrings)
+        End Using
 
         Using script As New ExecuteSqlScript(NewDbInfo(), badPath)
             Dim statuses As New List(Of ExecuteStatus)

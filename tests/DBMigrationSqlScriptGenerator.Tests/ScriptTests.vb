@@ -133,13 +133,15 @@ Public Class ScriptTests
         table.Columns.Add("Created", GetType(DateTime))
         table.Columns.Add("Note", GetType(String))
         table.Columns.Add("Empty", GetType(String))
+        table.Columns.Add("Stamp", GetType(DateTimeOffset))
         Dim created As New DateTime(2026, 12, 15, 8, 30, 0)
-        table.Rows.Add(7, created, "first" & vbCrLf & "second", DBNull.Value)
+        Dim stamp As New DateTimeOffset(created, TimeSpan.FromHours(1))
+        table.Rows.Add(7, created, "first" & vbCrLf & "second", DBNull.Value, stamp)
         Dim path As String = IO.Path.GetTempFileName()
 
         DataRepairExtensions.ExportToCsv(table, path)
 
-        Assert.Equal({"Id;Created;Note;Empty", $"7;{created.ToString(Globalization.DateTimeFormatInfo.CurrentInfo)};""firstsecond"";"""""},
+        Assert.Equal({"Id;Created;Note;Empty;Stamp", $"7;{created.ToString(Globalization.DateTimeFormatInfo.CurrentInfo)};""firstsecond"";"""";""{stamp}"""},
                      IO.File.ReadAllLines(path))
         IO.File.Delete(path)
     End Sub
