@@ -51,7 +51,7 @@ Friend Module ColumnExtensions
         'Default
         Dim defValue As String = GetDefaultValueWhenRequired(column, dbAppType)
         ' A default is added only when one is required; on Oracle a getdate() default has
-        ' already been mapped to "current timestamp" here.
+        ' already been mapped to "current_timestamp" here.
         If Not String.IsNullOrWhiteSpace(defValue) Then
             ' The returned fragment starts with a space, so no separator is appended before
             ' it.
@@ -90,7 +90,7 @@ Friend Module ColumnExtensions
             strBld.Append("]"c)
         End If
 
-        ' Oracle takes the value without parentheses (" DEFAULT current timestamp"); SQL
+        ' Oracle takes the value without parentheses (" DEFAULT current_timestamp"); SQL
         ' Server wraps it (" DEFAULT(getdate())").
         strBld.Append(" DEFAULT")
         If dbAppType = DBAppType.Oracle Then
@@ -293,7 +293,7 @@ Friend Module ColumnExtensions
         ' including Nothing, is returned unchanged.
         If dbAppType = DBAppType.Oracle AndAlso
                 String.Equals(defValue, "getdate()", StringComparison.InvariantCultureIgnoreCase) Then
-            Return "current timestamp"
+            Return "current_timestamp"
         Else
             Return defValue
         End If

@@ -105,14 +105,13 @@ Public Module DataRepairExtensions
 
         backupCopyDir = Path.GetDirectoryName(scriptPath)
 
-        Using sw As New StreamWriter(scriptPath, append:=False)
+        Using sw As New StreamWriter(scriptPath, append:=False), command As DbCommand = dbInfo.CreateDbCommand(300), connection As DbConnection = dbInfo.Connection
             sw.WriteLine("--" & StrDup(80, "-"c))
             sw.WriteLine("-- Auto generated Script")
             sw.WriteLine("-- Erstellt am " & DateTime.Now.ToString)
             sw.WriteLine("--" & StrDup(80, "-"c))
 
             destTables = dbdf.LastVersionWithAllTables.ActiveTables
-            Dim command As DbCommand = dbInfo.CreateDbCommand(300)
             command.CommandType = CommandType.Text
             dbInfo.Connection.Open()
 
@@ -315,9 +314,10 @@ Public Module DataRepairExtensions
                 strBuilderResult.Append("GO")
             End If
 
-            ' A backup is written when at least one non-excluded FK column cannot be NULL. That
-            ' covers the DELETE case and also mixed relations that get an UPDATE. It is written at
-            ' generation time, so it exists even if the script later fails or is never run.
+            ' A backup is written when at least one non-excluded FK column cannot be NULL, or when
+            ' all are excluded. That covers the DELETE case and also mixed relations that get an
+            ' UPDATE. It is written at generation time, so it exists even if the script later fails
+            ' or is never run.
             If Not FKColsAllowNull(relation) Then
                 Dim backupFileName As String
                 ' The pass-number prefix keeps backups from later passes from overwriting earlier
@@ -573,8 +573,8 @@ Public Module DataRepairExtensions
 
     ''' <summary>
     ''' Writes a semicolon-separated file in UTF-8 with a byte order mark. Header names are
-    ''' unquoted, numbers are unquoted, and everything else is quoted with line breaks removed so
-    ''' each row stays on one line.
+    ''' unquoted, numbers are unquoted, and everything else is quoted, inner quotes doubled, with line
+    ''' breaks removed so each row stays on one line.
     ''' </summary>
     Public Sub ExportToCsv(dataTable As DataTable, filePath As String)
         If dataTable Is Nothing Then Throw New ArgumentNullException(NameOf(dataTable))
@@ -599,7 +599,7 @@ Public Module DataRepairExtensions
                         strBuilder.Append(row(colNr).ToString)
                     Else
                         strBuilder.Append(""""c)
-                        strBuilder.Append(row(colNr).ToString.Replace(vbCrLf, "").Replace(vbCr, "").Replace(vbLf, ""))
+                        strBuilder.Append(row(colNr).ToString.Replace(vbCrLf, "").Replace(vbCr, "").Replace(vbLf, "").Replace("""", """"""))
                         strBuilder.Append(""""c)
                     End If
                 Next
@@ -619,15 +619,15 @@ Public Module DataRepairExtensions
     End Function
 
     ''' <summary>
-    ''' True when every non-excluded FK column is nullable. It is also True when all columns are
-    ''' excluded, since an empty list equals its own count. Example: (CompanyNr, CustomerId) with
+    ''' True when every non-excluded FK column is nullable. It is False when all columns are
+    ''' excluded, as their rows are then deleted. Example: (CompanyNr, CustomerId) with
     ''' CustomerId nullable gives True, so no backup is written.
     ''' </summary>
     Private Function FKColsAllowNull(rel As Relation) As Boolean
         If rel Is Nothing Then Throw New ArgumentNullException(NameOf(rel))
 
         Dim list = rel.RelationColumns.Where(Function(itm) Not SkipWhereCol(itm.FkColumn)).ToList()
-        Return list.Where(Function(itm) If(itm.FkColumn?.AllowNull, False)).Count = list.Count
+        Return list.Count > 0 AndAlso list.Where(Function(itm) If(itm.FkColumn?.AllowNull, False)).Count = list.Count
     End Function
 
     Private Function SkipWhereCol(col As Column) As Boolean

@@ -114,6 +114,7 @@ Public Class ExecuteSqlScript
         If DBInfo.Transaction IsNot Nothing Then Return True
         Try
             DBInfo.BeginTransaction()
+            command?.Dispose()
             command = DBInfo.CreateDbCommand(Me.CmdTimeout)
             command.CommandType = Data.CommandType.Text
 
@@ -182,7 +183,7 @@ Public Class ExecuteSqlScript
     Public Function Run(Optional test As Boolean = False) As Boolean
         'BeginTransaction() für Initialisierung von Command erforderlich
 
-        BeginTransaction()
+        If Not BeginTransaction() Then Return False
 
         _TotalRecordsAffected = 0
         Dim _records As Integer = 0
@@ -206,11 +207,11 @@ Public Class ExecuteSqlScript
 
     Private Sub SplitScript()
         If Not String.IsNullOrWhiteSpace(SqlScriptText) Then
-            ' The separator is GO at the start of a line, in any letter case, together with
+            ' The separator is the word GO at the start of a line, in any letter case, with
             ' the whitespace around it, including following line breaks. Example: "CREATE
             ' TABLE a(x int)\r\nGO\r\nINSERT INTO a VALUES(1)" yields "CREATE TABLE a(x
             ' int)\r\n" and "INSERT INTO a VALUES(1)".
-            _commandStrings = New ReadOnlyCollection(Of String)(System.Text.RegularExpressions.Regex.Split(SqlScriptText, "^\s*GO\s*|\r\n$", System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Multiline))
+            _commandStrings = New ReadOnlyCollection(Of String)(System.Text.RegularExpressions.Regex.Split(SqlScriptText, "^\s*GO\b\s*|\r\n$", System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Multiline))
         Else
             ' Empty text gives an empty list, so Run begins and commits a transaction without
             ' executing anything.

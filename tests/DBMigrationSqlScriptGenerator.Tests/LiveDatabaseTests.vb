@@ -41,7 +41,7 @@ Public Class LiveDatabaseTests
         CreateTables()
         Dim folder As String = NewFolder()
         Dim goodPath As String = Path.Combine(folder, "good.sql")
-        File.WriteAllText(goodPath, Lines("CREATE TABLE ""ScriptRun""(""Id"" int)", "GO", "INSERT INTO ""ScriptRun"" VALUES(1)", "GO", "INSERT INTO ""ScriptRun"" VALUES(2)", "GO", ""))
+        File.WriteAllText(goodPath, Lines("CREATE TABLE ""ScriptRun""(""Id"" int,", "GOAL int)", "GO", "INSERT INTO ""ScriptRun"" VALUES(1)", "GO", "INSERT INTO ""ScriptRun"" VALUES(2)", "GO", ""))
         Dim badPath As String = Path.Combine(folder, "bad.sql")
         File.WriteAllText(badPath, Lines("CREATE TABLE ""ScriptRun""(""Id"" int)", "GO", "INSERT INTO ""ScriptRun"" VALUE(1)"))
         Dim tableCount As String = "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'ScriptRun'"
@@ -59,6 +59,11 @@ Public Class LiveDatabaseTests
         Using script As New ExecuteSqlScript(NewDbInfo(), Path.Combine(folder, "missing.sql"))
             Assert.True(script.Run())
             Assert.Empty(script.CommandStrings)
+        End Using
+
+        Using script As New ExecuteSqlScript() With {.SqlScriptText = "SELECT 1"}
+            Assert.False(script.Run())
+            Assert.Equal("Es wurde kein DBInfo-Objekt angegeben.", script.ErrText)
         End Using
 
         Using script As New ExecuteSqlScript(NewDbInfo(), badPath)
@@ -163,7 +168,15 @@ Public Class LiveDatabaseTests
         Dim folder As String = NewFolder()
         Dim scriptPath As String = Path.Combine(folder, "repair.sql")
 
-        DataRepairExtensions.CreateRepairForeignKeyDataScript(TestModel.Build(), scriptPath, 1, ProviderName.Npgsql, ConnectionString, False)
+        DataRepairExtensions.CreateRepairForeignKeyDataScript(TestModel.Build(), scriptPath, 1, ProviderName.Npgsql, ConnectionString & ";Pooling=false;Application Name=repair", False)
+
+        ' Its own connection is closed again; without pooling that ends the session.
+        Dim sessions As String = "SELECT COUNT(*) FROM pg_stat_activity WHERE application_name = 'repair'"
+        For wait As Integer = 1 To 50
+            If CLng(Sql(sessions)) = 0 Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Equal(0L, Sql(sessions))
 
         AssertInOrder(File.ReadAllText(scriptPath),
                       "-- FK-Table: Orders, PK-Table: Customer, Rel-Name: FK_Orders_Customer, Rowcount: 1",
@@ -171,6 +184,14 @@ Public Class LiveDatabaseTests
                       Lines("DELETE ""Orders""", "FROM ""Orders"" LEFT OUTER JOIN ""Customer"" AS PKTbl ON ""Orders"".""CustomerId"" = PKTbl.""Id""",
                             "WHERE ((""Orders"".""CustomerId"" IS NOT NULL)) AND (PKTbl.""Id"" IS NULL)"))
         Assert.Equal({"Id;CustomerId;State", "2;5;0"}, File.ReadAllLines(Path.Combine(folder, "01_FK_Orders_Customer.csv")))
+
+        ' With the excluded CompanyNr as the only foreign key column the rows are deleted too, after a backup.
+        Sql("ALTER TABLE dbo.""Orders"" RENAME COLUMN ""CustomerId"" TO ""CompanyNr""")
+        Dim model As DBDefinitionFile = TestModel.Build()
+        model.Tables(1).Columns(1).Name = "CompanyNr"
+        DataRepairExtensions.CreateRepairForeignKeyDataScript(model, scriptPath, 2, ProviderName.Npgsql, ConnectionString, False)
+        Assert.Contains("DELETE ""Orders""", File.ReadAllText(scriptPath))
+        Assert.Equal({"Id;CompanyNr;State", "2;5;0"}, File.ReadAllLines(Path.Combine(folder, "02_FK_Orders_Customer.csv")))
     End Sub
 
 End Class

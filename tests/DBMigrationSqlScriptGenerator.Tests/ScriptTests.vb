@@ -43,8 +43,9 @@ Public Class ScriptTests
             vbTab & """State"" int NOT NULL CONSTRAINT [DF_Orders_State] DEFAULT(0),",
             Lines(")", "GO", "ALTER TABLE ""dbo"".""Orders""", vbTab & "WITH CHECK ADD CONSTRAINT ""FK_Orders_Customer"""))
 
+        model.Tables(0).Columns(1).DefaultValueExpression = "GETDATE()"
         AssertInOrder(TableExtensions.SqlCreateTable(model.Tables(0), False, DBAppType.Oracle),
-            vbTab & """Name"" nvarchar(100) NOT NULL,",
+            vbTab & """Name"" nvarchar(100) NOT NULL DEFAULT current_timestamp,",
             Lines("GO", "COMMENT ON COLUMN ""dbo"".""Customer"".""Name""", "IS 'it''s the name'"))
     End Sub
 
@@ -136,12 +137,12 @@ Public Class ScriptTests
         table.Columns.Add("Stamp", GetType(DateTimeOffset))
         Dim created As New DateTime(2026, 12, 15, 8, 30, 0)
         Dim stamp As New DateTimeOffset(created, TimeSpan.FromHours(1))
-        table.Rows.Add(7, created, "first" & vbCrLf & "second", DBNull.Value, stamp)
+        table.Rows.Add(7, created, "first" & vbCrLf & "sec""ond", DBNull.Value, stamp)
         Dim path As String = IO.Path.GetTempFileName()
 
         DataRepairExtensions.ExportToCsv(table, path)
 
-        Assert.Equal({"Id;Created;Note;Empty;Stamp", $"7;{created.ToString(Globalization.DateTimeFormatInfo.CurrentInfo)};""firstsecond"";"""";""{stamp}"""},
+        Assert.Equal({"Id;Created;Note;Empty;Stamp", $"7;{created.ToString(Globalization.DateTimeFormatInfo.CurrentInfo)};""firstsec""""ond"";"""";""{stamp}"""},
                      IO.File.ReadAllLines(path))
         IO.File.Delete(path)
     End Sub
