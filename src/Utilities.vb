@@ -92,13 +92,13 @@ Friend Module Utilities
 		Dim builder = New StringBuilder
 
 		builder.AppendLine("EXEC sys.sp_addextendedproperty")
-		builder.Append(Chr(9))
+		builder.Append(vbTab)
 		builder.Append("@name=N'")
 		' Doubling quotes keeps the N'...' literal closed, e.g. O'Brien becomes O''Brien.
 		builder.Append(propertyName.Replace("'", "''"))
 		builder.AppendLine("',")
 
-		builder.Append(Chr(9))
+		builder.Append(vbTab)
 		builder.Append("@value=N'")
 		' value must not be Nothing, because Replace is called on it without a check.
 		builder.Append(value.Replace("'", "''"))
@@ -108,7 +108,7 @@ Friend Module Utilities
 		' goes before each added level, so the last argument never ends with one.
 		If Not String.IsNullOrWhiteSpace(schema) Then
 			builder.AppendLine(",")
-			builder.Append(Chr(9))
+			builder.Append(vbTab)
 			builder.Append("@level0type=N'SCHEMA',@level0name=N'")
 			builder.Append(schema.Replace("'", "''"))
 			builder.Append("'")
@@ -116,7 +116,7 @@ Friend Module Utilities
 
 		If Not String.IsNullOrWhiteSpace(tableName) Then
 			builder.AppendLine(",")
-			builder.Append(Chr(9))
+			builder.Append(vbTab)
 			builder.Append("@level1type=N'TABLE',@level1name=N'")
 			builder.Append(tableName.Replace("'", "''"))
 			builder.Append("'")
@@ -124,7 +124,7 @@ Friend Module Utilities
 
 		If Not String.IsNullOrWhiteSpace(columnName) Then
 			builder.AppendLine(",")
-			builder.Append(Chr(9))
+			builder.Append(vbTab)
 			builder.Append("@level2type=N'COLUMN',@level2name=N'")
 			builder.Append(columnName.Replace("'", "''"))
 			builder.Append("'")
