@@ -256,11 +256,11 @@ Public Module DataRepairExtensions
         If relCol.FkColumn.DataType = DataType.UniqueIdentifier Then
             strBuilder.Append(" = '00000000-0000-0000-0000-000000000000'")
         Else
-            strBuilder.Append(" = " & SqlSringHelper.SqlGetValueString("", CType(relCol.FkColumn.DataType, DataType).GetNetType))
+            strBuilder.Append(" = " & SqlSringHelper.SqlGetValueString("", relCol.FkColumn.DataType.GetNetType))
             If Not String.IsNullOrWhiteSpace(relCol.FkColumn.DefaultValue) Then
                 strBuilder.Append(" OR ")
                 strBuilder.Append(DBInfoConstants.GetQuotedString(relCol.FkColumn.Name))
-                strBuilder.Append(" = " & SqlSringHelper.SqlGetValueString(relCol.FkColumn.DefaultValue, CType(relCol.FkColumn.DataType, DataType).GetNetType))
+                strBuilder.Append(" = " & SqlSringHelper.SqlGetValueString(relCol.FkColumn.DefaultValue, relCol.FkColumn.DataType.GetNetType))
             End If
         End If
 
@@ -515,14 +515,14 @@ Public Module DataRepairExtensions
             If rcol.FkColumn.DataType = DataType.UniqueIdentifier Then
                 strBuilder.Append(" <> '00000000-0000-0000-0000-000000000000'")
             Else
-                strBuilder.Append(" <> " & SqlSringHelper.SqlGetValueString("", CType(rcol.FkColumn.DataType, DataType).GetNetType))
+                strBuilder.Append(" <> " & SqlSringHelper.SqlGetValueString("", rcol.FkColumn.DataType.GetNetType))
                 If Not String.IsNullOrWhiteSpace(rcol.FkColumn.DefaultValue) Then
                     If strBuilder.Length > 0 Then strBuilder.Append(" AND ")
                     strBuilder.Append(DBInfoConstants.GetQuotedString(rcol.Relation.FkTable.Name))
                     strBuilder.Append(".")
                     strBuilder.Append(DBInfoConstants.GetQuotedString(rcol.FkColumn.Name))
                     strBuilder.Append(" <> ")
-                    strBuilder.Append(SqlSringHelper.SqlGetValueString(rcol.FkColumn.DefaultValue, CType(rcol.FkColumn.DataType, DataType).GetNetType))
+                    strBuilder.Append(SqlSringHelper.SqlGetValueString(rcol.FkColumn.DefaultValue, rcol.FkColumn.DataType.GetNetType))
                 End If
             End If
         End If
