@@ -374,9 +374,6 @@ Friend Module ColumnExtensions
                     If dstDtInfo.Size > srcDtInfo.Size Then
                         Return GetQuotedString(colName)
                     Else
-                        Dim dstAllowed As Integer = dstDtInfo.Size
-                        Dim srcRequired As Integer = srcDtInfo.Size
-
                         Return GetQuotedString(colName)
                     End If
                 Else
