@@ -141,30 +141,27 @@ Public Class ExecuteSqlScript
             command.CommandText = commandString
             ' The Start event carries -1 records and a zero duration.
             OnExecute(commandString, ExecuteStatus.Start, -1, Nothing)
-            Dim tsb As DateTime = DateTime.Now
+            Dim startTime As DateTime = DateTime.Now
             Try
                 ' ExecuteNonQuery returns -1 for statements that change no rows, such as DDL;
                 ' Run does not let that lower the running total.
                 recAffected = command.ExecuteNonQuery()
             Catch exc As DbException
-                Dim sqlCommand = commandString
                 Dim sb As New System.Text.StringBuilder()
                 sb.AppendLine("Please check the Sql Syntax.")
                 sb.AppendLine()
                 sb.AppendFormat("Error: {0}", exc.Message)
                 sb.AppendLine()
                 sb.AppendLine("SQL Command:")
-                sb.Append(sqlCommand)
+                sb.Append(commandString)
                 _errText = sb.ToString()
                 _ExecException = exc
                 recordsAffected = recAffected
-                Dim tse As DateTime = DateTime.Now
-                time = tse - tsb
+                time = DateTime.Now - startTime
                 OnExecute(commandString, ExecuteStatus.Error, _errText, recAffected, time)
                 Return False
             End Try
-            Dim tse2 As DateTime = DateTime.Now
-            time = tse2 - tsb
+            time = DateTime.Now - startTime
             OnExecute(commandString, ExecuteStatus.Success, recAffected, time)
             recordsAffected = recAffected
         Else
@@ -186,15 +183,15 @@ Public Class ExecuteSqlScript
         If Not BeginTransaction() Then Return False
 
         _TotalRecordsAffected = 0
-        Dim _records As Integer = 0
-        Dim _time As New TimeSpan()
-        For Each _command In _commandStrings
-            _records = 0
-            If Not ExecuteCommand(_command, _records, _time) Then
+        Dim records As Integer = 0
+        Dim time As New TimeSpan()
+        For Each commandString In _commandStrings
+            records = 0
+            If Not ExecuteCommand(commandString, records, time) Then
                 Rollback()
                 Return False
             End If
-            _TotalRecordsAffected += Math.Max(_records, 0)
+            _TotalRecordsAffected += Math.Max(records, 0)
         Next
 
         If test Then
