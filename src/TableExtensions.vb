@@ -734,7 +734,7 @@ Public Module TableExtensions
         sb.Append("IS ")
         ' Single quotes are doubled before the text is enclosed, so a description like O'Brien
         ' stays one literal as O''Brien.
-        sb.Append(table.Description.Replace("'", "''").AddBrackets("'"c, ChrW(0)))
+        sb.Append(table.Description.Replace("'", "''").AddBrackets("'"c))
 
         Return sb.ToString()
     End Function
